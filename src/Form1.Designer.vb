@@ -36,6 +36,7 @@ Partial Class Form1
         Me.TBFilename = New System.Windows.Forms.TextBox()
         Me.CBCommport = New System.Windows.Forms.ComboBox()
         Me.BUTWrite = New System.Windows.Forms.Button()
+        Me.Button1 = New System.Windows.Forms.Button()
         Me.SuspendLayout()
         '
         'BUTRead
@@ -142,11 +143,21 @@ Partial Class Form1
         Me.BUTWrite.Text = "Write"
         Me.BUTWrite.UseVisualStyleBackColor = True
         '
+        'Button1
+        '
+        Me.Button1.Location = New System.Drawing.Point(197, 113)
+        Me.Button1.Name = "Button1"
+        Me.Button1.Size = New System.Drawing.Size(75, 23)
+        Me.Button1.TabIndex = 6
+        Me.Button1.Text = "Read Model"
+        Me.Button1.UseVisualStyleBackColor = True
+        '
         'Form1
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
         Me.ClientSize = New System.Drawing.Size(284, 249)
+        Me.Controls.Add(Me.Button1)
         Me.Controls.Add(Me.BUTWrite)
         Me.Controls.Add(Me.CBCommport)
         Me.Controls.Add(Me.TBFilename)
@@ -178,4 +189,5 @@ Partial Class Form1
     Friend WithEvents TBFilename As TextBox
     Friend WithEvents CBCommport As ComboBox
     Friend WithEvents BUTWrite As Button
+    Friend WithEvents Button1 As Button
 End Class

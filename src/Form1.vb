@@ -228,7 +228,7 @@ norun:
         TBFilename.Text = filename
     End Sub
 
-    Private Sub CBCommport_TextChanged(sender As Object, e As EventArgs)
+    Private Sub CBCommport_TextChanged(sender As Object, e As EventArgs) Handles CBCommport.TextChanged
         comport = CBCommport.Text
     End Sub
 
@@ -248,7 +248,7 @@ norun:
         updatecommports()
     End Sub
 
-    Private Sub Button1_Click(sender As Object, e As EventArgs)
+    Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button1.Click
         initcomms()
         readmodel()
         closecomms()
