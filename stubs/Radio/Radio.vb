@@ -1,7 +1,8 @@
 ''' <summary>
 ''' Stands in for the radio, a device these machines lack: it plays the radio's side of the serial
 ''' protocol on a pseudo-terminal linked at PORT, with its flash memory kept in FLASHFILE (byte N is
-''' address N; past the file's end reads as FF).
+''' address N; a missing file starts as 1 MiB of erased FF). A read or write that runs past the
+''' file's end gets no answer.
 ''' Usage: mono Radio.exe PORT FLASHFILE [MODEL]
 ''' </summary>
 Module Radio
@@ -20,6 +21,7 @@ Module Radio
 
     Sub Main(args As String())
         flash = args(1)
+        If Not File.Exists(flash) Then File.WriteAllBytes(flash, Enumerable.Repeat(CByte(&HFF), &H100000).ToArray())
         Dim model As String = If(args.Length > 2, args(2), "RADIO")
         master = open("/dev/ptmx", O_RDWR_NOCTTY)
         grantpt(master)
@@ -45,13 +47,17 @@ Module Radio
                 send(Text.Encoding.ASCII.GetBytes(model).Concat({6}).ToArray())
             ElseIf command = Asc("R") Then
                 Dim header As Byte() = receive(5)
-                Dim data As Byte() = load(address(header), header(4))
-                send(New Byte() {Asc("W")}.Concat(header).Concat(data).Concat({checksum(header, data), 6}).ToArray())
+                If inside(header) Then
+                    Dim data As Byte() = File.ReadAllBytes(flash).Skip(address(header)).Take(header(4)).ToArray()
+                    send(New Byte() {Asc("W")}.Concat(header).Concat(data).Concat({checksum(header, data), 6}).ToArray())
+                End If
             ElseIf command = Asc("W") Then
                 Dim header As Byte() = receive(5)
                 Dim data As Byte() = receive(header(4))
                 Dim trailer As Byte() = receive(2)
-                If trailer(0) = checksum(header, data) Then
+                If Not inside(header) Then
+                    ' Past the end of the flash nothing is written or answered.
+                ElseIf trailer(0) = checksum(header, data) Then
                     store(address(header), data)
                     send({6})
                 Else
@@ -83,23 +89,12 @@ Module Radio
         Return header.Concat(data).Sum(Function(b) CInt(b)) And &HFF
     End Function
 
-    Function load(at As Long, count As Integer) As Byte()
-        Dim data As Byte() = Enumerable.Repeat(CByte(&HFF), count).ToArray()
-        Using fs As FileStream = File.Open(flash, FileMode.OpenOrCreate)
-            If at < fs.Length Then
-                fs.Position = at
-                fs.Read(data, 0, Math.Min(count, fs.Length - at))
-            End If
-        End Using
-        Return data
+    Function inside(header As Byte()) As Boolean
+        Return address(header) + header(4) <= New FileInfo(flash).Length
     End Function
 
     Sub store(at As Long, data As Byte())
-        Using fs As FileStream = File.Open(flash, FileMode.OpenOrCreate)
-            If at > fs.Length Then
-                fs.Position = fs.Length
-                fs.Write(Enumerable.Repeat(CByte(&HFF), at - fs.Length).ToArray(), 0, at - fs.Length)
-            End If
+        Using fs As FileStream = File.Open(flash, FileMode.Open)
             fs.Position = at
             fs.Write(data, 0, data.Length)
         End Using
