@@ -23,23 +23,29 @@ Public Class Form1
         Dim startadd As UInt64 = Convert.ToUInt32(TBStartAdd.Text, 16)
         Dim length As UInt64 = Convert.ToUInt32(TBLength.Text, 16)
         Dim uadd As UInt64
-        Call initcomms()
+        If Not initcomms() Then Exit Sub
         ProgressBar1.Minimum = 0
         ProgressBar1.Maximum = length
         ProgressBar1.Visible = True
-        Using bw As BinaryWriter = New BinaryWriter(File.Open(filename, FileMode.Create))
-            ' Blocks are always 16 bytes, so a length that is not a multiple of 16 is rounded up.
-            ' For example, length 18 hex reads two blocks, or 32 bytes.
-            For uadd = startadd To startadd + length - 1 Step 16
-                read16(uadd)
-                bw.Write(rxbytes)
-                ' This stays below Maximum, because the last block starts before startadd +
-                ' length.
-                ProgressBar1.Value = uadd - startadd
+        Try
+            Using bw As BinaryWriter = New BinaryWriter(File.Open(filename, FileMode.Create))
+                ' Blocks are always 16 bytes, so a length that is not a multiple of 16 is rounded up.
+                ' For example, length 18 hex reads two blocks, or 32 bytes.
+                For uadd = startadd To startadd + length - 1 Step 16
+                    read16(uadd)
+                    bw.Write(rxbytes)
+                    ' This stays below Maximum, because the last block starts before startadd +
+                    ' length.
+                    ProgressBar1.Value = uadd - startadd
 
-            Next
-        End Using
-        Call closecomms()
+                Next
+            End Using
+        Catch ex As OperationCanceledException
+            ' The radio's failure has been shown, and the file holds only the blocks read before it.
+            Exit Sub
+        Finally
+            Call closecomms()
+        End Try
         MsgBox("Read Complete")
         ProgressBar1.Visible = False
 norun:
@@ -53,34 +59,44 @@ norun:
         Dim startadd As UInt64 = Convert.ToUInt32(TBStartAdd.Text, 16)
         Dim length As UInt64 = Convert.ToUInt32(TBLength.Text, 16)
         Dim uadd As UInt64
-        Call initcomms()
+        If Not initcomms() Then Exit Sub
         ProgressBar1.Minimum = 0
         ProgressBar1.Maximum = length
         ProgressBar1.Visible = True
-        Using br As BinaryReader = New BinaryReader(File.Open(filename, FileMode.Open))
-            ' Each file block goes to the matching address, so file offset 0 maps to the start
-            ' address.
-            For uadd = startadd To startadd + length - 1 Step 16
-                br.Read(txbytes, 0, 16)
-                write16(uadd)
-                ProgressBar1.Value = uadd - startadd
+        Try
+            Using br As BinaryReader = New BinaryReader(File.Open(filename, FileMode.Open))
+                ' Each file block goes to the matching address, so file offset 0 maps to the start
+                ' address.
+                For uadd = startadd To startadd + length - 1 Step 16
+                    Dim count As Integer = br.Read(txbytes, 0, 16)
+                    If count = 0 Then Exit For
+                    ' Where the file ends inside a block, the rest of the block keeps the flash's bytes.
+                    If count < 16 Then read16(uadd) : Array.Copy(rxbytes, count, txbytes, count, 16 - count)
+                    write16(uadd)
+                    ProgressBar1.Value = uadd - startadd
 
-            Next
-        End Using
-        Call closecomms()
+                Next
+            End Using
+        Catch ex As OperationCanceledException
+            ' The radio's failure has been shown, so no more blocks are written.
+            Exit Sub
+        Finally
+            Call closecomms()
+        End Try
         MsgBox("Write Complete")
         ProgressBar1.Visible = False
     End Sub
 
-    Private Sub initcomms()
+    Private Function initcomms() As Boolean
         SerialPort1.PortName = comport
         SerialPort1.Open()
         ' Stale input is discarded first so that it is not taken as the reply to PROGRAM.
         SerialPort1.DiscardInBuffer()
         SerialPort1.Write("PROGRAM")
-        ' A missing QX only shows a message, and the operation still goes ahead.
-        If Mid(getreplystring(3), 1, 2) <> "QX" Then MsgBox("Error, Radio Failed to enter PC Mode")
-    End Sub
+        ' Without QX the radio is not listening, so the port is closed again and the operation stops.
+        If Mid(getreplystring(3), 1, 2) <> "QX" Then MsgBox("Error, Radio Failed to enter PC Mode") : closecomms() : Return False
+        Return True
+    End Function
     Private Sub closecomms()
         SerialPort1.Write("END")
         ' Waiting here lets END leave the buffer before Close.
@@ -149,8 +165,8 @@ norun:
         SerialPort1.DiscardInBuffer()
         SerialPort1.DiscardOutBuffer()
         SerialPort1.Write(outbuffer, 0, 24)
-        ' The radio acknowledges each write with a single byte 6.
-        If getreplystring(1) <> Chr(6) Then MsgBox("Error:- invalid reply to Write command")
+        ' The radio acknowledges each write with a single byte 6. Without it the operation stops.
+        If getreplystring(1) <> Chr(6) Then MsgBox("Error:- invalid reply to Write command") : Throw New OperationCanceledException()
     End Sub
 
     ''' <summary>
@@ -164,7 +180,7 @@ norun:
                 inbyte = SerialPort1.ReadByte()
             Catch ex As Exception
                 MsgBox("Error:- Timed Out during Header Read")
-                Exit For
+                Throw New OperationCanceledException()
             End Try
         Next
         For i = 0 To 15
@@ -172,7 +188,7 @@ norun:
                 rxbytes(i) = SerialPort1.ReadByte()
             Catch ex As Exception
                 MsgBox("Error:- Timed Out during Data Read")
-                Exit For
+                Throw New OperationCanceledException()
             End Try
         Next
         For i = 0 To 1
@@ -249,7 +265,7 @@ norun:
     End Sub
 
     Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button1.Click
-        initcomms()
+        If Not initcomms() Then Exit Sub
         readmodel()
         closecomms()
     End Sub

@@ -4,13 +4,16 @@
 ''' form shows, in turn from answers, and keeps the text of each message box in shown.
 ''' </summary>
 Module Tests
+    Declare Function kill Lib "libc" (pid As Integer, signal As Integer) As Integer
     Const Port As String = "/dev/ttyUSB9"
+    Const SIGCONT = 18, SIGSTOP = 19
     Dim work As String = Path.Combine(Path.GetTempPath(), "atflash-tests")
     Dim flash As String = Path.Combine(work, "flash.bin")
     Dim form As AT_Flash_Utility.Form1
     Dim answers As New Queue(Of String)
     Dim shown As New List(Of String)
     Dim passed, failed As Integer
+    Dim radio As Process
 
     Sub Main()
         Directory.CreateDirectory(work)
@@ -18,7 +21,7 @@ Module Tests
         Dim start As New ProcessStartInfo("mono", $"""{AppDomain.CurrentDomain.BaseDirectory}Radio.exe"" {Port} ""{flash}"" TESTMODEL") With {.UseShellExecute = False}
         ' The serial shim is for the program's process alone.
         start.EnvironmentVariables.Remove("LD_PRELOAD")
-        Dim radio As Process = Process.Start(start)
+        radio = Process.Start(start)
         Do Until File.Exists(Port)
             Threading.Thread.Sleep(50)
         Loop
@@ -117,11 +120,33 @@ Module Tests
     End Sub
 
     Sub ReadWritesBlocks()
+        ' With no file chosen the read fails, and the port is closed again for the next one.
+        Setup("110", "18", "")
+        Try
+            Click("BUTRead")
+        Catch ex As ArgumentException
+        End Try
         Dim file As String = Fresh("read.bin")
         Setup("110", "18", file)
         Click("BUTRead", "OK")
         CheckShown("Read Complete")
         Check(IO.File.ReadAllBytes(file).SequenceEqual(Flashed(&H110, 32)), "file differs from flash")
+        ' The radio does not answer past the end of its flash: the read stops at that block.
+        shown.Clear()
+        Setup("1F0", "20", file)
+        Click("BUTRead", "Yes")
+        CheckShown(shown(0), "Error:- Timed Out during Header Read")
+        Check(IO.File.ReadAllBytes(file).SequenceEqual(Flashed(&H1F0, 16)), "file holds an unanswered block")
+        ' A radio that does not answer PROGRAM is not read.
+        shown.Clear()
+        file = Fresh("none.bin")
+        Setup("0", "10", file)
+        kill(radio.Id, SIGSTOP)
+        Click("BUTRead")
+        kill(radio.Id, SIGCONT)
+        Threading.Thread.Sleep(300)
+        CheckShown("Error:- Timed out waiting for response", "Error, Radio Failed to enter PC Mode")
+        Check(Not IO.File.Exists(file), "read without the radio")
     End Sub
 
     Sub ReadAsksBeforeOverwrite()
@@ -138,13 +163,31 @@ Module Tests
 
     Sub WritePutsBlocks()
         Dim file As String = Fresh("write.bin")
+        ' With the file missing the write fails, and the port is closed again for the next one.
+        Setup("120", "20", file)
+        Try
+            Click("BUTWrite", "Yes")
+        Catch ex As FileNotFoundException
+        End Try
+        shown.Clear()
         Dim data As Byte() = Enumerable.Range(1, 32).Select(Function(i) CByte(255 - i)).ToArray()
         IO.File.WriteAllBytes(file, data)
         Dim before As Byte() = Flashed(0, 512)
-        Setup("120", "20", file)
         Click("BUTWrite", "Yes", "OK")
         CheckShown(shown(0), "Write Complete")
         Check(Flashed(0, 512).SequenceEqual(before.Take(&H120).Concat(data).Concat(before.Skip(&H140))), "flash differs")
+        ' A file that ends inside a block leaves the flash past its end as it was.
+        before = Flashed(0, 512)
+        IO.File.WriteAllBytes(file, data.Take(20).ToArray())
+        Setup("100", "30", file)
+        Click("BUTWrite", "Yes", "OK")
+        Check(Flashed(0, 512).SequenceEqual(before.Take(&H100).Concat(data.Take(20)).Concat(before.Skip(&H114))), "flash past the file changed")
+        ' The radio does not acknowledge a block past the end of its flash: the write stops there.
+        shown.Clear()
+        IO.File.WriteAllBytes(file, data)
+        Setup("1F0", "20", file)
+        Click("BUTWrite", "Yes")
+        CheckShown(shown(0), "Error:- Timed out waiting for response", "Error:- invalid reply to Write command")
     End Sub
 
     Sub WriteNoWritesNothing()
