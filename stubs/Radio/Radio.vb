@@ -48,7 +48,7 @@ Module Radio
             ElseIf command = Asc("R") Then
                 Dim header As Byte() = receive(5)
                 If inside(header) Then
-                    Dim data As Byte() = File.ReadAllBytes(flash).Skip(address(header)).Take(header(4)).ToArray()
+                    Dim data As Byte() = load(address(header), header(4))
                     send(New Byte() {Asc("W")}.Concat(header).Concat(data).Concat({checksum(header, data), 6}).ToArray())
                 End If
             ElseIf command = Asc("W") Then
@@ -91,6 +91,15 @@ Module Radio
 
     Function inside(header As Byte()) As Boolean
         Return address(header) + header(4) <= New FileInfo(flash).Length
+    End Function
+
+    Function load(at As Long, count As Integer) As Byte()
+        Dim data(count - 1) As Byte
+        Using fs As FileStream = File.Open(flash, FileMode.Open)
+            fs.Position = at
+            fs.Read(data, 0, count)
+        End Using
+        Return data
     End Function
 
     Sub store(at As Long, data As Byte())
