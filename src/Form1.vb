@@ -214,13 +214,13 @@ norun:
     End Function
     Private Function getreplystring06() As String
         Dim retstring As String = ""
-        Dim [char] As Byte = 0
+        Dim inbyte As Byte = 0
         ' Reads until byte 6 arrives. Bytes of 32 or below, including that final 6, become spaces.
-        Do While [char] <> 6
+        Do While inbyte <> 6
             Try
-                [char] = SerialPort1.ReadByte()
-                If [char] > 32 Then
-                    retstring = retstring + Chr([char])
+                inbyte = SerialPort1.ReadByte()
+                If inbyte > 32 Then
+                    retstring = retstring + Chr(inbyte)
                 Else
                     retstring = retstring + " "
                 End If
